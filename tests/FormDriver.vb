@@ -9,25 +9,42 @@ Friend Module FormDriver
     Private ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "MusicPlayerTests-" & Guid.NewGuid().ToString("N"))
 
     ''' <summary>
-    ''' Shows a new main window, runs the test on it, and closes it as the user would.
+    ''' Caption and text of each message box shown during a test, which is closed as a user would.
+    ''' </summary>
+    Friend ReadOnly Boxes As New List(Of String)
+
+    ''' <summary>
+    ''' Shows a new main window, runs the test on it, and closes it as the user would. A message
+    ''' box that the test leaves in Boxes fails it.
     ''' </summary>
     Sub WithForm(test As Action(Of MP_MainForm))
+        Boxes.Clear()
         Dim form As New MP_MainForm()
-        form.Show()
-        Try
-            Application.DoEvents()
-            test(form)
-        Finally
-            form.Close()
-        End Try
+        Using closer As New Timer() With {.Interval = 50}
+            AddHandler closer.Tick, Sub() CloseBoxes(form)
+            closer.Start()
+            form.Show()
+            Try
+                Application.DoEvents()
+                test(form)
+                Assert.Empty(Boxes)
+            Finally
+                If Not form.IsDisposed Then form.Close()
+            End Try
+        End Using
+    End Sub
+
+    Private Sub CloseBoxes(main As Form)
+        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot main).ToArray()
+            ' Mono draws a message box as a form that keeps its text in this field.
+            Dim text = box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(box)
+            Boxes.Add(box.Text & ": " & CStr(text))
+            box.Close()
+        Next
     End Sub
 
     Sub Pump(milliseconds As Integer)
-        Dim until = DateTime.Now.AddMilliseconds(milliseconds)
-        Do
-            Application.DoEvents()
-            Threading.Thread.Sleep(5)
-        Loop While DateTime.Now < until
+        WaitFor(Function() False, milliseconds)
     End Sub
 
     ''' <summary>
@@ -44,14 +61,13 @@ Friend Module FormDriver
     End Function
 
     ''' <summary>
-    ''' Writes a stereo 16-bit WAV holding a 440 Hz sine of the given amplitude.
+    ''' Writes a stereo 16-bit WAV holding a 440 Hz sine of amplitude 0.5.
     ''' </summary>
-    Function MakeWav(relativePath As String, seconds As Double, Optional amplitude As Single = 0.5F) As String
-        Dim path = IO.Path.Combine(Folder, relativePath)
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
+    Function MakeWav(relativePath As String, seconds As Double) As String
+        Dim path = MakeFile(relativePath, "")
         Using writer As New WaveFileWriter(path, New WaveFormat(44100, 16, 2))
             For i = 0 To CInt(44100 * seconds) - 1
-                Dim value = CSng(amplitude * Math.Sin(2 * Math.PI * 440 * i / 44100))
+                Dim value = CSng(0.5 * Math.Sin(2 * Math.PI * 440 * i / 44100))
                 writer.WriteSamples({value, value}, 0, 2)
             Next
         End Using
@@ -66,7 +82,7 @@ Friend Module FormDriver
     End Function
 
     ''' <summary>
-    ''' Drops files or folders onto a control, as Explorer does.
+    ''' Drops files or folders onto a control, as a file manager does.
     ''' </summary>
     Sub Drop(target As Control, ParamArray paths As String())
         Dim data As New DataObject(DataFormats.FileDrop, paths)
@@ -94,5 +110,21 @@ Friend Module FormDriver
     Function Played(form As MP_MainForm) As Double
         Dim reader = Field(Of AudioFileReader)(form, "reader")
         Return If(reader Is Nothing, -1, reader.CurrentTime.TotalSeconds)
+    End Function
+
+    ''' <summary>
+    ''' Counts the pixels of the canvas, as the user sees it now, that pass the test, in the rows
+    ''' from top up to bottom.
+    ''' </summary>
+    Function CountPixels(form As MP_MainForm, top As Integer, bottom As Integer, test As Func(Of Color, Boolean)) As Integer
+        Dim count = 0
+        Using image As New Bitmap(form.canvas.Image)
+            For y = top To bottom - 1
+                For x = 0 To image.Width - 1
+                    If test(image.GetPixel(x, y)) Then count += 1
+                Next
+            Next
+        End Using
+        Return count
     End Function
 End Module

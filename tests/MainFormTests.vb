@@ -199,7 +199,8 @@ Public Class MainFormTests
         WithForm(
             Sub(form)
                 Dim peak = Function() Field(Of VisualizerSampleProvider)(form, "visualizer").GetPeak()
-                Drop(form, MakeWav("a.wav", 2), MakeWav("b.wav", 2))
+                ' Long enough that only the slider, not the next track, can change the level.
+                Drop(form, MakeWav("a.wav", 8), MakeWav("b.wav", 1))
                 ' A sine of 0.5 at volume 70 peaks at 0.35.
                 Assert.True(WaitFor(Function() Math.Abs(peak() - 0.35) < 0.01))
                 form.trackVolume.Value = 20

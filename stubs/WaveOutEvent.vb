@@ -2,8 +2,6 @@
 ' winmm.dll). It is compiled in off Windows only, in place of the real one. It makes no sound: a
 ' background thread reads the provider given to Init in real time and drops the samples, so the
 ' reader's position, the visualizer and the end of a track behave as they do with a device.
-Imports System.Threading
-
 Namespace Global.NAudio.Wave
     Public Class WaveOutEvent
         Implements IDisposable
@@ -12,7 +10,7 @@ Namespace Global.NAudio.Wave
         Private ReadOnly gate As New Object
         Private state As PlaybackState = PlaybackState.Stopped
         Private source As ISampleProvider
-        Private worker As Thread
+        Private worker As Threading.Thread
 
         Public Property DesiredLatency As Integer = 300
 
@@ -30,7 +28,7 @@ Namespace Global.NAudio.Wave
                 If state = PlaybackState.Playing Then Return
                 state = PlaybackState.Playing
             End SyncLock
-            worker = New Thread(AddressOf PlaybackLoop) With {.IsBackground = True}
+            worker = New Threading.Thread(AddressOf PlaybackLoop) With {.IsBackground = True}
             worker.Start()
         End Sub
 
@@ -58,9 +56,9 @@ Namespace Global.NAudio.Wave
                 previous = state
                 If previous = PlaybackState.Stopped Then Return previous
                 state = newState
-                Monitor.PulseAll(gate)
+                Threading.Monitor.PulseAll(gate)
             End SyncLock
-            If worker IsNot Nothing AndAlso worker IsNot Thread.CurrentThread Then worker.Join()
+            If worker IsNot Nothing AndAlso worker IsNot Threading.Thread.CurrentThread Then worker.Join()
             Return previous
         End Function
 
@@ -79,7 +77,7 @@ Namespace Global.NAudio.Wave
                         ended = True
                         Exit Do
                     End If
-                    Monitor.Wait(gate, DesiredLatency)
+                    Threading.Monitor.Wait(gate, DesiredLatency)
                 Loop
             End SyncLock
             If ended Then RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())

@@ -1,5 +1,3 @@
-Imports NAudio.Dsp
-
 ''' <summary>
 ''' VisualizerSampleProvider as a library class (job 19): what it passes on and what it captures.
 ''' </summary>

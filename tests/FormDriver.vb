@@ -64,7 +64,7 @@ Friend Module FormDriver
     ''' Writes a stereo 16-bit WAV holding a 440 Hz sine of amplitude 0.5.
     ''' </summary>
     Function MakeWav(relativePath As String, seconds As Double) As String
-        Dim path = MakeFile(relativePath, "")
+        Dim path = TestPath(relativePath)
         Using writer As New WaveFileWriter(path, New WaveFormat(44100, 16, 2))
             For i = 0 To CInt(44100 * seconds) - 1
                 Dim value = CSng(0.5 * Math.Sin(2 * Math.PI * 440 * i / 44100))
@@ -75,9 +75,17 @@ Friend Module FormDriver
     End Function
 
     Function MakeFile(relativePath As String, text As String) As String
+        Dim path = TestPath(relativePath)
+        IO.File.WriteAllText(path, text)
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' The path of a file in this run's temp folder, its folder created.
+    ''' </summary>
+    Private Function TestPath(relativePath As String) As String
         Dim path = IO.Path.Combine(Folder, relativePath)
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
-        IO.File.WriteAllText(path, text)
         Return path
     End Function
 

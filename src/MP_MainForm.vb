@@ -285,6 +285,11 @@ Public Class MP_MainForm
 
             outputDevice.Play()
         Catch ex As Exception
+            ' A failed load leaves nothing loaded, so Play opens the entry again instead of using a
+            ' device that Init did not finish, and next and previous follow the failed entry.
+            StopAndDisposeAudio()
+            Me.currentFile = String.Empty
+            Me.lblFile.Text = "ファイル未選択"
             MessageBox.Show(Me, "再生できませんでした。" & Environment.NewLine & ex.Message, "エラー",
       MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try

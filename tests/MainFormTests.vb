@@ -291,6 +291,14 @@ Public Class MainFormTests
                 Drop(form, MakeWav("a.wav", 1))
                 Assert.Equal("a.wav", form.lblFile.Text)
                 Assert.True(WaitFor(Function() Played(form) > 0))
+                ' A failed load leaves nothing loaded, so next goes on from the failed entry.
+                form.playlist.SelectedIndex = 0
+                Raise(form.playlist, "OnDoubleClick", EventArgs.Empty)
+                Assert.True(WaitFor(Function() Boxes.Count > 0))
+                Boxes.Clear()
+                Assert.Equal("ファイル未選択", form.lblFile.Text)
+                form.btnNext.PerformClick()
+                Assert.Equal("a.wav", form.lblFile.Text)
             End Sub)
     End Sub
 

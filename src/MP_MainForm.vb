@@ -34,7 +34,7 @@ Public Class MP_MainForm
         ' Index 2 is the combined view.
         Me.cmbView.SelectedIndex = 2
         Me.trackVolume.Value = 70
-        Me.lblVolNum.Text = CStr(Val(Str(Me.trackVolume.Value)))
+        Me.lblVolNum.Text = CStr(Me.trackVolume.Value)
 
         Me.openDialog.Filter = "メディアファイル|*.mp3;*.wav;*.wma;*.aac;*.m4a;*.flac;*.aiff;*.aif;*.mp4|すべてのファイル|*.*"
         Me.openDialog.Multiselect = True
@@ -233,7 +233,7 @@ Public Class MP_MainForm
         If Not reader Is Nothing Then
             reader.Volume = trackVolume.Value / 100.0F
         End If
-        Me.lblVolNum.Text = CStr(Val(Str(Me.trackVolume.Value)))
+        Me.lblVolNum.Text = CStr(Me.trackVolume.Value)
     End Sub
 
     ''' <summary>

@@ -273,7 +273,7 @@ Public Class MP_MainForm
             AddHandler outputDevice.PlaybackStopped, AddressOf OnPlaybackStopped
             ' The visualizer wraps the reader, so every played sample passes through it. False
             ' keeps float samples without 16-bit conversion.
-            outputDevice.Init(CType(visualizer, NAudio.Wave.ISampleProvider), False)
+            outputDevice.Init(visualizer, False)
 
             Me.currentFile = fileName
             Me.lblFile.Text = IO.Path.GetFileName(fileName)
@@ -487,8 +487,8 @@ Public Class MP_MainForm
         DrawHzLabels(g, spectrumLeft, spectrumTop, spectrumWidth, spectrumHeight, maxFreq)
 
         For i = 0 To barCount - 1
-            Dim startRatio = i / CDbl(barCount)
-            Dim endRatio = (i + 1) / CDbl(barCount)
+            Dim startRatio = i / barCount
+            Dim endRatio = (i + 1) / barCount
             ' Bands are spaced logarithmically from 20 Hz to maxFreq. With 96 bars and a 20 kHz
             ' top, bar 0 spans about 20 to 21.5 Hz.
             Dim startFreq = minFreq * Math.Pow(maxFreq / minFreq, startRatio)
@@ -514,7 +514,7 @@ Public Class MP_MainForm
             ' the 0..-100 grid in DrawDbGrid.
             Dim barHeight = CInt(((db - minDb) / (maxDb - minDb)) * spectrumHeight)
             Dim barX = spectrumLeft + CInt((i * spectrumWidth) / barCount)
-            Dim barWidth = Math.Max(2, CInt(spectrumWidth / CDbl(barCount)) - 2)
+            Dim barWidth = Math.Max(2, CInt(spectrumWidth / barCount) - 2)
             Dim barY = spectrumTop + spectrumHeight - barHeight
 
             Using rectBrush As New Drawing2D.LinearGradientBrush(
@@ -607,7 +607,7 @@ Public Class MP_MainForm
             ' Each pixel column maps linearly onto the samples. At a width of 796 with 1024
             ' samples, column 398 reads sample 512. The caller guarantees at least 2 samples, and
             ' width is at least 10.
-            Dim srcIndex = CInt((x / CDbl(width - 1)) * (samples.Length - 1))
+            Dim srcIndex = CInt((x / (width - 1)) * (samples.Length - 1))
             Dim v = Math.Max(-1.0F, Math.Min(1.0F, samples(srcIndex)))
             pts(x) = New PointF(left + x, top + height / 2.0F - v * height * 0.45F)
         Next
@@ -631,7 +631,7 @@ Public Class MP_MainForm
             g.DrawLine(rmsPen, left, rmsBottom, left + width, rmsBottom)
         End Using
         Using rmsText As New SolidBrush(Color.Yellow)
-            g.DrawString("RMS", Me.Font, rmsText, CSng(left + 6), CSng(rmsTop - 18))
+            g.DrawString("RMS", Me.Font, rmsText, left + 6, rmsTop - 18)
         End Using
     End Sub
 

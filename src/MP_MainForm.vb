@@ -380,8 +380,7 @@ Public Class MP_MainForm
             Dim ratio = reader.CurrentTime.TotalSeconds / reader.TotalTime.TotalSeconds
             ' TrackBar.Value throws outside 0..Maximum, so the value is clamped. 45 s of 180 s
             ' gives 0.25, which is 250 of 1000.
-            Dim val = CInt(Math.Max(0, Math.Min(trackSeek.Maximum, ratio * trackSeek.Maximum)))
-            trackSeek.Value = val
+            trackSeek.Value = CInt(Math.Max(0, Math.Min(trackSeek.Maximum, ratio * trackSeek.Maximum)))
         End If
 
         Dim current As TimeSpan
